@@ -118,3 +118,18 @@ Module Main
 
 
 End Module
+
+Public Enum SystemTypes
+    Accountant
+    BookKeeper
+    Trade
+    MarketPlace
+    SalesManagement
+    InternetTradeAdmin
+    HRMS
+End Enum
+
+Public Enum Localizations
+    Armenia
+    Georgia
+End Enum

@@ -300,7 +300,8 @@ Partial Public Class MainWindow
         ' section may sit at any depth under applicationSettings. For Accountant with the QuataVik
         ' prefix the path is
         ' configuration/applicationSettings//QuataVik.Accountant.WPFClient.MySettings/setting[@name
-        ' = 'ServerName'].
+        ' = 'ServerName']/value. It ends in the value element, so setting its text keeps the
+        ' <setting><value> form that the product's configuration reader needs.
         ConfigSelectionPath += If(QuataVik, "/QuataVik.", "/LandeNix.")
 
         Select Case Main.SystemType
@@ -322,7 +323,7 @@ Partial Public Class MainWindow
 
         ' SettingName goes into the XPath unescaped inside single quotes, so callers must pass
         ' plain names without quote characters.
-        ConfigSelectionPath += ".MySettings/setting[@name = '" + SettingName + "']"
+        ConfigSelectionPath += ".MySettings/setting[@name = '" + SettingName + "']/value"
 
         Return ConfigSelectionPath
 
@@ -374,12 +375,16 @@ Partial Public Class MainWindow
             End If
 
             'Set Language
-            Dim Key As RegistryKey
-            Key = Registry.CurrentUser.CreateSubKey(ProductRegisteryRoot)
-            ' The culture is stored per user under the product key; on the next load it takes
-            ' precedence over the config file.
-            Key.SetValue("Culture", CType(LanguageCombo.SelectedItem, ComboBoxItem).Tag.ToString)
-            Key.Close()
+            ' Only products whose language list is filled on load (the caption stays visible) have
+            ' a culture to store.
+            If TBLanguageCaption.Visibility = Visibility.Visible Then
+                Dim Key As RegistryKey
+                Key = Registry.CurrentUser.CreateSubKey(ProductRegisteryRoot)
+                ' The culture is stored per user under the product key; on the next load it takes
+                ' precedence over the config file.
+                Key.SetValue("Culture", CType(LanguageCombo.SelectedItem, ComboBoxItem).Tag.ToString)
+                Key.Close()
+            End If
 
             If Main.SystemType = SystemTypes.Accountant OrElse Main.SystemType = SystemTypes.Trade OrElse Main.SystemType = SystemTypes.SalesManagement Then
                 Dim KeyFile As New IniFile
