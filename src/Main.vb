@@ -44,6 +44,7 @@ Module Main
         Try
             connection.Open()
         Catch ex As Exception
+            connection.Dispose()
             connection = Nothing
         End Try
         Return connection
@@ -98,7 +99,7 @@ Module Main
 
         Dim DESEncrypter As ICryptoTransform = AES.CreateEncryptor
 
-        Dim Buffer As Byte() = ASCIIEncoding.ASCII.GetBytes(input)
+        Dim Buffer As Byte() = Encoding.UTF8.GetBytes(input)
 
         Return DESEncrypter.TransformFinalBlock(Buffer, 0, Buffer.Length)
 
@@ -113,7 +114,7 @@ Module Main
         AES.Key = hash
         AES.Mode = CipherMode.ECB
         Dim DESDecrypter As ICryptoTransform = AES.CreateDecryptor
-        Return ASCIIEncoding.ASCII.GetString(DESDecrypter.TransformFinalBlock(input, 0, input.Length))
+        Return Encoding.UTF8.GetString(DESDecrypter.TransformFinalBlock(input, 0, input.Length))
     End Function
 
 

@@ -136,7 +136,7 @@ Partial Public Class MainWindow
                                         .Tag = "EN-US"})
 
 
-                If Main.SystemType = SystemTypes.SalesManagement Then
+                If Main.SystemType = SystemTypes.SalesManagement AndAlso Main.Localization = Localizations.Armenia Then
                     LanguageCombo.Items.Add(New ComboBoxItem With {
                                             .Content = "Georgian",
                                             .Name = "Georgian",
@@ -172,6 +172,7 @@ Partial Public Class MainWindow
                 Else
                     CultureName = GetConfigValue(cfgXmlDoc, "Culture")
                 End If
+                If Key IsNot Nothing Then Key.Close()
 
                 'Set Combo Culture
                 For Each item As ComboBoxItem In LanguageCombo.Items
@@ -220,6 +221,8 @@ Partial Public Class MainWindow
             TEServerName.Text.Split("\"c)(0).ToLower = "(local)" OrElse _
             TEServerName.Text.Split("\"c)(0) = "." OrElse _
             TEServerName.Text.Split("\"c)(0).ToLower = Dns.GetHostName.ToLower Then
+            ' A name with no instance part is the default instance, listed as MSSQLSERVER.
+            Dim InstanceName As String = If(TEServerName.Text.Contains("\"), TEServerName.Text.Split("\"c)(1), "MSSQLSERVER")
             If Environment.Is64BitOperatingSystem Then
                 Try
                     ' Opening for write needs administrator rights. On failure the backup row is
@@ -232,19 +235,20 @@ Partial Public Class MainWindow
                     TBBackupFolderCaption.Visibility = Visibility.Collapsed
                     Exit Sub
                 End Try
-                ' The part after the backslash is the instance name. The Instance Names\SQL key
-                ' maps it to the registry subkey that holds that instance's settings.
-                If BackupKey.GetValue(TEServerName.Text.Split("\"c)(1)) Is Nothing Then
+                ' The Instance Names\SQL key, when present, maps the instance name to the registry
+                ' subkey that holds that instance's settings.
+                If BackupKey Is Nothing OrElse BackupKey.GetValue(InstanceName) Is Nothing Then
                     MessageBox.Show("SQL Server Name Is Not Valid")
                     TEServerBackupFolder.Visibility = Visibility.Collapsed
                     ButtonChangeBackupFolder.Visibility = Visibility.Collapsed
                     TBBackupFolderCaption.Visibility = Visibility.Collapsed
                 Else
                     Dim SectionName As String = "Software\Wow6432Node\Microsoft\Microsoft SQL Server\" + _
-                        BackupKey.GetValue(TEServerName.Text.Split("\"c)(1)).ToString + _
+                        BackupKey.GetValue(InstanceName).ToString + _
                         "\MSSQLServer"
                     ' BackupKey is reopened writable on the instance's MSSQLServer key and kept
                     ' open, because OkButton_Click writes BackupDirectory through it.
+                    BackupKey.Close()
                     BackupKey = Registry.LocalMachine.OpenSubKey(SectionName, True)
                     TEServerBackupFolder.Text = BackupKey.GetValue("BackupDirectory").ToString
                 End If
@@ -258,15 +262,16 @@ Partial Public Class MainWindow
                     TBBackupFolderCaption.Visibility = Visibility.Collapsed
                     Exit Sub
                 End Try
-                If BackupKey.GetValue(TEServerName.Text.Split("\"c)(1)) Is Nothing Then
+                If BackupKey Is Nothing OrElse BackupKey.GetValue(InstanceName) Is Nothing Then
                     MessageBox.Show("SQL Server Name Is Not Valid")
                     TEServerBackupFolder.Visibility = Visibility.Collapsed
                     ButtonChangeBackupFolder.Visibility = Visibility.Collapsed
                     TBBackupFolderCaption.Visibility = Visibility.Collapsed
                 Else
                     Dim SectionName As String = "Software\Microsoft\Microsoft SQL Server\" + _
-                        BackupKey.GetValue(TEServerName.Text.Split("\"c)(1)).ToString + _
+                        BackupKey.GetValue(InstanceName).ToString + _
                         "\MSSQLServer"
+                    BackupKey.Close()
                     BackupKey = Registry.LocalMachine.OpenSubKey(SectionName, True)
                     TEServerBackupFolder.Text = BackupKey.GetValue("BackupDirectory").ToString
                 End If
