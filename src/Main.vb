@@ -97,11 +97,11 @@ Module Main
         AES.Key = hash
         AES.Mode = CipherMode.ECB
 
-        Dim DESEncrypter As ICryptoTransform = AES.CreateEncryptor
+        Dim AESEncrypter As ICryptoTransform = AES.CreateEncryptor
 
         Dim Buffer As Byte() = Encoding.UTF8.GetBytes(input)
 
-        Return DESEncrypter.TransformFinalBlock(Buffer, 0, Buffer.Length)
+        Return AESEncrypter.TransformFinalBlock(Buffer, 0, Buffer.Length)
 
     End Function
     Public Function AES_Decrypt(input As Byte(), pass As String) As String
@@ -113,8 +113,8 @@ Module Main
         Array.Copy(temp, 0, hash, 15, 16)
         AES.Key = hash
         AES.Mode = CipherMode.ECB
-        Dim DESDecrypter As ICryptoTransform = AES.CreateDecryptor
-        Return Encoding.UTF8.GetString(DESDecrypter.TransformFinalBlock(input, 0, input.Length))
+        Dim AESDecrypter As ICryptoTransform = AES.CreateDecryptor
+        Return Encoding.UTF8.GetString(AESDecrypter.TransformFinalBlock(input, 0, input.Length))
     End Function
 
 
