@@ -193,13 +193,12 @@ Partial Public Class MainWindow
             If Main.SystemType = SystemTypes.Accountant OrElse Main.SystemType = SystemTypes.Trade OrElse Main.SystemType = SystemTypes.SalesManagement Then
                 Dim KeyFile As New IniFile
                 KeyFile.Load("NetRockey4ND.ini")
-                Dim AutoSearchFlag As Boolean = KeyFile.GetKeyValue("Common", "SearchFlag")
+                Dim SearchFlag As Boolean = KeyFile.GetKeyValue("Common", "SearchFlag")
                 ' The checkbox shows the inverse of SearchFlag: a true flag means the explicit
                 ' search list is used, so the box is cleared and the list is editable.
-                ChkAutoSearchKey.IsChecked = Not AutoSearchFlag
-                Dim SearchList As String = KeyFile.GetKeyValue("TCPUDP", "SearchList")
-                TEKeySearchList.Text = SearchList
-                TEKeySearchList.IsEnabled = AutoSearchFlag
+                ChkAutoSearchKey.IsChecked = Not SearchFlag
+                TEKeySearchList.Text = KeyFile.GetKeyValue("TCPUDP", "SearchList")
+                TEKeySearchList.IsEnabled = SearchFlag
             Else
                 ChkAutoSearchKey.Visibility = Visibility.Collapsed
                 TBAutoSearchKeyCaption.Visibility = Visibility.Collapsed
