@@ -461,7 +461,7 @@ Partial Public Class MainWindow
 
     Private Sub Esc_Click(ByVal sender As Object, ByVal e As KeyEventArgs) Handles Me.PreviewKeyDown
         ' Escape closes without saving only when no modifier key is held.
-        If (Keyboard.Modifiers = 0 And e.Key = Key.Escape) Then
+        If (Keyboard.Modifiers = ModifierKeys.None And e.Key = Key.Escape) Then
             Me.Close()
         End If
     End Sub
