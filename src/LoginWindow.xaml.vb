@@ -7,13 +7,13 @@ Public Class LoginWindow
     Private Sub OkButton_Click(sender As Object, e As RoutedEventArgs) Handles OkButton.Click
         Try
 
-            Dim L As String = TBLogin.Text.Trim()
-            Dim P As String = TBPassword.Password
+            Dim login As String = TBLogin.Text.Trim()
+            Dim password As String = TBPassword.Password
             Using connection As New SqlConnection
-                connection.ConnectionString = ConnectionString(SQLServer, "master", L, P)
+                connection.ConnectionString = ConnectionString(SQLServer, "master", login, password)
                 connection.Open()
-                If Not isServerAdmin(connection) Then Throw New InvalidOperationException(String.Format("'{0}' must be a member of the sysadmin role.", L))
-                Dim l_data() As Byte
+                If Not isServerAdmin(connection) Then Throw New InvalidOperationException(String.Format("'{0}' must be a member of the sysadmin role.", login))
+                Dim encryptedPassword() As Byte
                 Using cmd As New SqlCommand
                     cmd.Connection = connection
                     cmd.CommandText = "SELECT count(*) FROM sys.server_principals  WHERE name ='" + SQLLancher + "'"
@@ -31,13 +31,13 @@ Public Class LoginWindow
                         cmd.ExecuteNonQuery()
                     End Using
                 End If
-                l_data = AES_Encrypt(P, AESPassword)
+                encryptedPassword = AES_Encrypt(password, AESPassword)
                 Using cmd As New SqlCommand
                     cmd.Connection = connection
                     cmd.CommandText = "SELECT COUNT(*) FROM " + LoginsTable + " WHERE fSYSTEMTYPE=@SYSTEMTYPE"
                     cmd.Parameters.Add("@SYSTEMTYPE", Data.SqlDbType.SmallInt).Value = SystemType
-                    cmd.Parameters.Add("@LOGIN", Data.SqlDbType.NVarChar).Value = L
-                    cmd.Parameters.Add("@DATA", Data.SqlDbType.VarBinary, l_data.Length).Value = l_data
+                    cmd.Parameters.Add("@LOGIN", Data.SqlDbType.NVarChar).Value = login
+                    cmd.Parameters.Add("@DATA", Data.SqlDbType.VarBinary, encryptedPassword.Length).Value = encryptedPassword
                     If CInt(cmd.ExecuteScalar) = 1 Then
                         cmd.CommandText = "UPDATE " + LoginsTable + " SET fLOGIN=@LOGIN, fDATA=@DATA WHERE fSYSTEMTYPE=@SYSTEMTYPE"
                     Else
